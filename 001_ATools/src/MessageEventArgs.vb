@@ -1,14 +1,14 @@
 Public Class MessageEventArgs
     Inherits EventArgs
     Public Enum MessageTypes
-        Normal
-        Extra
-        Warning
+        information
+        debug
+        warning
     End Enum
     Public ReadOnly Property Message As String
     Public ReadOnly Property MessageType As MessageTypes
     ''' <summary>
-    ''' This form leaves MessageType at Normal, the enum's zero value.
+    ''' This form leaves MessageType at information, the enum's zero value.
     ''' </summary>
     Public Sub New(ByVal aMessage As String)
         _Message = aMessage
