@@ -139,8 +139,9 @@ Public Class LabelPrinter
         Dim dwCount As Int32 = Len(zplToPrint)
         Dim pBytes As IntPtr = Marshal.StringToCoTaskMemAnsi(zplToPrint)
         ' Each stage runs only if the one before succeeded. ClosePrinter runs whenever OpenPrinter
-        ' succeeded, so the handle is always released.
-        If OpenPrinter(SelectedPrinterPT, lhPrinter, IntPtr.Zero) Then
+        ' succeeded, so the handle is always released. The parentheses pass a copy of the name,
+        ' so the ByRef argument is not written back through the setter.
+        If OpenPrinter((SelectedPrinterPT), lhPrinter, IntPtr.Zero) Then
             ' Level 1 means DOCINFO is read as DOC_INFO_1. A non-zero job id counts as success.
             If StartDocPrinter(lhPrinter, Level, MyDocInfo) Then
                 If StartPagePrinter(lhPrinter) Then
@@ -161,9 +162,11 @@ Public Class LabelPrinter
     End Sub
 
     Public Sub resetPrinter()
+        printZPL("Reset", "~JR")
     End Sub
 
     Public Sub alignPrinter()
+        printZPL("Align", "~JC")
     End Sub
 
     Public Event PropertyChanged As PropertyChangedEventHandler Implements INotifyPropertyChanged.PropertyChanged
