@@ -108,7 +108,7 @@ namespace ImportTool
 
             if(timeBetween.TotalMinutes > 0)
             {
-                int halfHourLaps = (int)Math.Round(timeBetween.TotalHours,MidpointRounding.AwayFromZero);
+                int halfHourLaps = (int)Math.Round(timeBetween.TotalMinutes / 30, MidpointRounding.AwayFromZero);
                 hours = halfHourLaps / 2.0;
                 hours = -hours;
             }
