@@ -83,8 +83,6 @@ namespace ImportTool
             {
                 startM = 0;
                 startH++;
-                // DateTime rejects hour 24, so a start at 23:36 or later wraps to 00:00.
-                startH = startH == 24 ? 0 : startH;
             }
 
             // End minutes only round down, to :00 or :30.
@@ -99,8 +97,9 @@ namespace ImportTool
 
 
             // Both times share the same date, so an end that is earlier than the start gives a
-            // negative span.
-            DateTime dtstart = new DateTime(2000, 1, 2, startH, startM, 0);
+            // negative span. A start at 23:36 or later rounds to midnight of the next day; the hours
+            // are added because DateTime rejects hour 24.
+            DateTime dtstart = new DateTime(2000, 1, 2, 0, startM, 0).AddHours(startH);
             DateTime dtend = new DateTime(2000, 1, 2, endH, endM, 0);
 
 

@@ -114,7 +114,7 @@ namespace ImportTool.Tests
         [Fact]
         public void SundayHoursFollowTheRoundingRules()
         {
-            for (int code = 1; code <= 4; code++)
+            for (int code = 1; code <= 5; code++)
             {
                 addRow(Sunday, code, "Κυριακή");
             }
@@ -123,9 +123,10 @@ namespace ImportTool.Tests
                 new[] { "1", "10/03/2024", "07:05", "16:29" },  // 07:00 to 16:00
                 new[] { "2", "10/03/2024", "08:35", "17:45" },  // 08:30 to 17:30
                 new[] { "3", "10/03/2024", "08:36", "17:15" },  // 09:00 to 17:00
-                new[] { "4", "10/03/2024", "17:00", "08:00" }); // an end before the start gives 0
+                new[] { "4", "10/03/2024", "17:00", "08:00" },  // an end before the start gives 0
+                new[] { "5", "10/03/2024", "23:40", "23:50" }); // the next midnight to 23:30 gives 0
 
-            Assert.Equal(new[] { "-9", "-9", "-8", "0" }, rows().Select(row => row.Split(' ')[4]));
+            Assert.Equal(new[] { "-9", "-9", "-8", "0", "0" }, rows().Select(row => row.Split(' ')[4]));
         }
     }
 }
