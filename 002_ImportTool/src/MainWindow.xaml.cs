@@ -77,10 +77,9 @@ namespace ImportTool
 
             dialog.ShowDialog();
 
-            connstr = dialog.FileName;
-
-            if (connstr != String.Empty)
+            if (dialog.FileName != String.Empty)
             {
+                connstr = dialog.FileName;
                 conf.storeSetting("DBString", connstr);
 
                 checkConnection();
@@ -222,13 +221,22 @@ namespace ImportTool
                         {
 
                             // Text before the first comma is ignored. The part after it is read as
-                            // day/month/year.
-                            var DateHorologismou = realCells[2].ToString().Split(',');
-                            var DateAndTime = DateHorologismou[1].Trim();
+                            // day/month/year; a row whose date does not read so is skipped.
+                            string DateAndTime;
+                            DateTime realDate;
+                            try
+                            {
+                                var DateHorologismou = realCells[2].ToString().Split(',');
+                                DateAndTime = DateHorologismou[1].Trim();
 
-                            var splitDate = DateAndTime.Split('/');
+                                var splitDate = DateAndTime.Split('/');
 
-                            DateTime realDate = new DateTime(int.Parse(splitDate[2]), int.Parse(splitDate[1]), int.Parse(splitDate[0]));
+                                realDate = new DateTime(int.Parse(splitDate[2]), int.Parse(splitDate[1]), int.Parse(splitDate[0]));
+                            }
+                            catch (Exception)
+                            {
+                                continue;
+                            }
 
                             // 0 marks that no date has been seen yet. Afterwards it tracks the
                             // earliest and latest dates, which are only used for the range
