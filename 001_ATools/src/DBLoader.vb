@@ -127,6 +127,7 @@ Public Class DBLoader
             conn.Open()
             Dim dr As SqlDataReader = cmd.ExecuteReader()
             Using (dr)
+                dbNames.Clear()
                 If dr.HasRows Then
                     Do While dr.Read()
                         dbNames.Add(dr.GetString(0))
@@ -135,8 +136,8 @@ Public Class DBLoader
             End Using
             conn.Close()
             OnMessage("Σύνδεση με SQL Server επιτυχής.")
-            ' Raised only after a successful read. On SqlException the list is left as it was;
-            ' other exceptions are not caught.
+            ' Raised only after a successful read, which replaces the list. On SqlException the
+            ' list is left as it was; other exceptions are not caught.
             OnPropertyChanged(New PropertyChangedEventArgs("DbAvailableNamesPT"))
         Catch ex As SqlException
             OnMessage("Αποτυχία σύνδεσης με SQL Server.")

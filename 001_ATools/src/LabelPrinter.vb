@@ -155,6 +155,7 @@ Public Class LabelPrinter
             End If
             ClosePrinter(lhPrinter)
         End If
+        Marshal.FreeCoTaskMem(pBytes)
         ' bSuccess is set only by WritePrinter, so a failure at any stage ends here.
         If bSuccess = False Then
             OnMessage("Πρόβλημα εκτύπωσης.")

@@ -111,7 +111,7 @@ Public Class RegistryTool
                     OnMessage("Αποτυχία φόρτωσης registry Software")
                 Else
                     ' CreateSubKey also opens an existing key, so repeated calls do no harm.
-                    theKey.CreateSubKey(theSuite)
+                    theKey.CreateSubKey(theSuite)?.Close()
                     OnMessage("Προσθήκη εφαρμογής registry ολοκληρώθηκε.")
                     result = True
                 End If
@@ -137,10 +137,10 @@ Public Class RegistryTool
             If Not IsNothing(theKey) Then
                 ' A String value is stored as a registry string.
                 theKey.SetValue(keyName, keyValue)
+                result = True
             Else
                 OnMessage("Αποτυχία προσθήκης registry.")
             End If
-            result = True
         Catch ex As Exception
             OnMessage("Σφάλμα προσθήκης registry: " + ex.Message)
         Finally

@@ -91,8 +91,9 @@ Public Class TextboxTool
                     scrollMid = CDbl(Convert.ToInt32(scrollMid * scrollFactor))
                     Dim scrollOther As Double = scrollHeight - scrollMid
 
-                    ' Drawn at y 18, just below the up box, which ends at 17.
-                    scrollRectMid = New Rect(ActualWidth - 21, 18, 16, scrollMid)
+                    ' Drawn from y 18, just below the up box, which ends at 17, and moved down the
+                    ' rest of the track as linePos goes from 0 to its last page.
+                    scrollRectMid = New Rect(ActualWidth - 21, 18 + scrollOther * linePos / (totalLines - spaceAvailable), 16, scrollMid)
                     dc.DrawRectangle(theBrush, linePen, scrollRectMid)
                 End If
             Else
