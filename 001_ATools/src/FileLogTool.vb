@@ -8,7 +8,7 @@ Public Class FileLogTool
         ' day's file.
         MyBase.New(AppDomain.CurrentDomain.BaseDirectory + "log\" + Date.Now.ToString("yyyy-MM-dd") + ".log")
         If Not Directory.Exists(AppDomain.CurrentDomain.BaseDirectory + "log") Then
-            Dim di As DirectoryInfo = Directory.CreateDirectory(AppDomain.CurrentDomain.BaseDirectory + "log")
+            Directory.CreateDirectory(AppDomain.CurrentDomain.BaseDirectory + "log")
         End If
     End Sub
 

@@ -135,7 +135,7 @@ Public Class LabelPrinter
         End If
         Dim bSuccess As Boolean = False ' Assume failure unless you specifically succeed.
         Dim dwWritten As Int32 = 0
-        Dim Level As Long = 1
+        Dim Level As Int32 = 1
         Dim dwCount As Int32 = Len(zplToPrint)
         Dim pBytes As IntPtr = Marshal.StringToCoTaskMemAnsi(zplToPrint)
         ' Each stage runs only if the one before succeeded. ClosePrinter runs whenever OpenPrinter

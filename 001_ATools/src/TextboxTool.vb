@@ -63,7 +63,7 @@ Public Class TextboxTool
                 linesToDisplay = spaceAvailable
             End If
             For i As Integer = 0 To linesToDisplay - 1
-                dc.DrawText(getFormattedText(lines(linePos + i), CShort(fSize)), New System.Windows.Point(leftGap, topGap + lineHeight * i))
+                dc.DrawText(getFormattedText(lines(linePos + i), fSize), New System.Windows.Point(leftGap, topGap + lineHeight * i))
             Next
             ' draw a vertical scrollbar?
             If (availableSpace() > 0) And (totalLines > linesToDisplay) And (ActualHeight > 50) Then
@@ -86,9 +86,8 @@ Public Class TextboxTool
                 Dim scrollFactor As Double = spaceAvailable / totalLines
                 If (scrollFactor > 0) And (scrollFactor < 1) Then
                     Dim scrollHeight As Double = ActualHeight - 32 - 4
-                    Dim scrollMid As Double = scrollHeight
                     ' E.g. height 100: track 64, 64 × 0.3 = 19.2, rounded to 19.
-                    scrollMid = CDbl(Convert.ToInt32(scrollMid * scrollFactor))
+                    Dim scrollMid As Double = Convert.ToInt32(scrollHeight * scrollFactor)
                     Dim scrollOther As Double = scrollHeight - scrollMid
 
                     ' Drawn from y 18, just below the up box, which ends at 17, and moved down the
@@ -130,12 +129,11 @@ Public Class TextboxTool
 
     Private Function availableSpace() As Integer
         ' Integer division: height 100 with 16-pixel lines gives 6.
-        Dim res As Integer = ActualHeight \ lineHeight
-        Return res
+        Return ActualHeight \ lineHeight
     End Function
 
     Protected Function getFormattedText(text As String, size As Short) As FormattedText
-        Dim res As System.Windows.Media.FormattedText = New System.Windows.Media.FormattedText( _
+        Return New System.Windows.Media.FormattedText( _
         text, _
         Globalization.CultureInfo.CurrentCulture, _
         FlowDirection.LeftToRight, _
@@ -143,7 +141,6 @@ Public Class TextboxTool
         size, _
         Brushes.Black, _
         VisualTreeHelper.GetDpi(Me).PixelsPerDip)
-        Return res
     End Function
 
 #End Region
