@@ -15,7 +15,7 @@ namespace ImportTool
 
         
 
-        public EllaniaDB(string a) : base(a)
+        public EllaniaDB(string path) : base(path)
         {
 
         }

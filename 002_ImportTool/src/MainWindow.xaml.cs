@@ -190,14 +190,13 @@ namespace ImportTool
             long latestDate = 0;
 
             records = new List<string[]>();
-            int tmp;
 
             foreach (String row in data)
             {
                 var cells = row.Split(';');
                 if (cells.Length > 0)
                 {
-                    if (int.TryParse(cells[0], out tmp))
+                    if (int.TryParse(cells[0], out _))
                     {
                         ArrayList realCells = new ArrayList();
 
@@ -222,14 +221,14 @@ namespace ImportTool
 
                             // Text before the first comma is ignored. The part after it is read as
                             // day/month/year; a row whose date does not read so is skipped.
-                            string DateAndTime;
+                            string dateText;
                             DateTime realDate;
                             try
                             {
                                 var DateHorologismou = realCells[2].ToString().Split(',');
-                                DateAndTime = DateHorologismou[1].Trim();
+                                dateText = DateHorologismou[1].Trim();
 
-                                var splitDate = DateAndTime.Split('/');
+                                var splitDate = dateText.Split('/');
 
                                 realDate = new DateTime(int.Parse(splitDate[2]), int.Parse(splitDate[1]), int.Parse(splitDate[0]));
                             }
@@ -260,7 +259,7 @@ namespace ImportTool
 
                             // The date stays as the original text from the file and is passed to
                             // the database in that form.
-                            string[] record = { realCells[0].ToString(), DateAndTime, realCells[3].ToString(), realCells[4].ToString() };
+                            string[] record = { realCells[0].ToString(), dateText, realCells[3].ToString(), realCells[4].ToString() };
 
                             records.Add(record);
                         }
@@ -316,7 +315,7 @@ namespace ImportTool
             return recordsAffected;
         }
 
-        void Window_DragEnter(object senter, DragEventArgs e)
+        void Window_DragEnter(object sender, DragEventArgs e)
         {
             // Called only so that warnings show while dragging. The return value is discarded.
             getDraggedFile(e);
@@ -359,14 +358,14 @@ namespace ImportTool
 
         public void messageEventHandler(object sender, MessageEventArgs e)
         {
-            bool op = true;
+            bool showInWindow = true;
 
             string preMessage = " > ";
             // Debug messages go only to the logger's file and never to the window.
             if(e.MessageType == MessageEventArgs.MessageTypes.debug)
             {
                 logger.addToFile(e.Message);
-                op = false;
+                showInWindow = false;
             }
             else if (e.MessageType == MessageEventArgs.MessageTypes.warning)
             {
@@ -378,7 +377,7 @@ namespace ImportTool
                 logger.addLog(e.Message);
             }
 
-            if(op)
+            if(showInWindow)
             {
                 // Posted through the Dispatcher because messages can arrive from the worker thread
                 // during updateMulti.
